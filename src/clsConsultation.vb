@@ -387,7 +387,7 @@ Public Class clsConsultation
                                    pdvConsult As DataView, pdtConsultDt As Date, psCreateBy As String, pdtCreateDt As Date, ByRef dbSave As clsDB,
                                    Optional psRedispenseStaff As String = "", Optional psReDispStaffNo As String = "", Optional psAppliedPresNo As String = "") As Boolean
         Try
-            Dim sSql As String
+            Dim sSql As MySqlCommand
 
             pdvConsult.RowFilter = ""
 
@@ -407,7 +407,7 @@ Public Class clsConsultation
                                   pdvConsult As DataView, pdtConsultDt As Date, psCreateBy As String, pdtCreateDt As Date, ByRef dbSave As clsDB,
                                   Optional psRedispenseStaff As String = "", Optional psReDispStaffNo As String = "", Optional psAppliedPresNo As String = "") As Boolean
         Try
-            Dim sSql As String
+            Dim sSql As MySqlCommand
             pdvConsult.RowFilter = ""
 
             sSql = clsSQL.frmConsultation_InsertDiagnosis(psConsultNo, psPatNo, psRegNo, psStaffNo, psStaffName, psCMPCode, pdvConsult, pdtConsultDt, psCreateBy, pdtCreateDt, encryptKey, psRedispenseStaff, psReDispStaffNo)
@@ -427,7 +427,7 @@ Public Class clsConsultation
                                 psStaffName_tc As String, psStaffName_sc As String, psStaffName_en As String,
                                 pdvMassage As DataView, psCreateBy As String, pdtCreateDt As Date, ByRef dbSave As clsDB) As Boolean
         Try
-            Dim sSql As String
+            Dim sSql As MySqlCommand
 
             sSql = clsSQL.InsertMassage(psConsultNo, psRegNo, psStaffName_tc, psStaffName_sc, psStaffName_en, pdvMassage, psCreateBy, pdtCreateDt)
             If dbSave.bExNonQuery(sSql) = False Then
