@@ -32,10 +32,13 @@ Public Class clsDB
         DataView = DataTable.DefaultView
     End Sub
 
+    'Runs one statement or several separated by ";"; a command with no text has nothing to run.
     Public Function bExNonQuery(pSql As Object) As Boolean
         Try
+            Dim cmd As MySqlCommand = Command(pSql)
+            If cmd.CommandText = "" Then Return True
             Connection.Open()
-            Command(pSql).ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             Return True
         Catch ex As Exception
             Call New clsErrorLog().errLog(ex)

@@ -181,10 +181,10 @@ Public Class clsSQL
     Public Function frmConsultation_InsertDiagnosis(psConsultNo As String, psPatNo As String, psRegNo As String, psStaffNo As String, psStaffName As String,
                                                     psCMPCode As String, pdvConsult As DataView, pdtConsultDt As Date, psCreateBy As String,
                                                     pdtCreateDt As Date, psKey As String, psRedispenseStaff As String, psReDispStaffNo As String) As MySqlCommand
-        Dim c As MySqlCommand = Cmd("INSERT INTO diagnosis (consult_id, diag_type, diag_content, create_by, create_dt) VALUES ",
-                                    "@consult", psConsultNo, "@key", psKey, "@by", psCreateBy, "@dt", pdtCreateDt)
+        Dim c As MySqlCommand = Cmd("", "@consult", psConsultNo, "@key", psKey, "@by", psCreateBy, "@dt", pdtCreateDt)
         For i As Integer = 0 To pdvConsult.Count - 1
-            c.CommandText &= If(i > 0, ", ", "") & "(@consult, @type" & i & ", AES_ENCRYPT(@content" & i & ", @key), @by, @dt)"
+            c.CommandText &= "INSERT INTO diagnosis (consult_id, diag_type, diag_content, create_by, create_dt) " &
+                             "VALUES (@consult, @type" & i & ", AES_ENCRYPT(@content" & i & ", @key), @by, @dt);"
             c.Parameters.AddWithValue("@type" & i, pdvConsult(i)("diag_type"))
             c.Parameters.AddWithValue("@content" & i, pdvConsult(i)("diag_content"))
         Next
@@ -246,12 +246,11 @@ Public Class clsSQL
     'Inserts each row of the DataView (massage_content, massage_remark).
     Public Function InsertMassage(psConsultNo As String, psRegNo As String, psStaffTc As String, psStaffSc As String, psStaffEn As String,
                                   pdvMassage As DataView, psCreateBy As String, pdtCreateDt As Date) As MySqlCommand
-        Dim c As MySqlCommand = Cmd("INSERT INTO massage (consult_id, reg_id, massage_staff_tc, massage_staff_sc, massage_staff_en, " &
-                                    "massage_content, massage_remark, create_by, create_dt) VALUES ",
-                                    "@consult", psConsultNo, "@reg", psRegNo, "@tc", psStaffTc, "@sc", psStaffSc, "@en", psStaffEn,
+        Dim c As MySqlCommand = Cmd("", "@consult", psConsultNo, "@reg", psRegNo, "@tc", psStaffTc, "@sc", psStaffSc, "@en", psStaffEn,
                                     "@by", psCreateBy, "@dt", pdtCreateDt)
         For i As Integer = 0 To pdvMassage.Count - 1
-            c.CommandText &= If(i > 0, ", ", "") & "(@consult, @reg, @tc, @sc, @en, @content" & i & ", @remark" & i & ", @by, @dt)"
+            c.CommandText &= "INSERT INTO massage (consult_id, reg_id, massage_staff_tc, massage_staff_sc, massage_staff_en, massage_content, " &
+                             "massage_remark, create_by, create_dt) VALUES (@consult, @reg, @tc, @sc, @en, @content" & i & ", @remark" & i & ", @by, @dt);"
             c.Parameters.AddWithValue("@content" & i, pdvMassage(i)("massage_content"))
             c.Parameters.AddWithValue("@remark" & i, pdvMassage(i)("massage_remark"))
         Next
