@@ -49,9 +49,10 @@ Public Class clsDB
     End Function
 
     Public Function sExReader(pSql As Object, psColumn As String) As String
-        Dim dt As DataTable = New clsDB(pSql).DataTable
-        If dt.Rows.Count = 0 Then Return ""
-        Return dt.Rows(0)(psColumn).ToString
+        Dim reader As New clsDB
+        reader.setClsDB(pSql, Connection)
+        If reader.DataTable.Rows.Count = 0 Then Return ""
+        Return reader.DataTable.Rows(0)(psColumn).ToString
     End Function
 
     'A new candidate id: the key's first letter and the time, with three random digits for retries.
