@@ -51,7 +51,7 @@ Public Class clsConsultation
         dtRelTxt.Rows.Add("禁忌", "禁忌", "Caution", "H", "禁", "禁")
         dtRelTxt.Rows.Add("推拿", "推拿", "Massage", "3", "推", "推")
         dtRelTxt.Rows.Add("備註", "备注", "Remark", "I", "備", "备")
-        dtRelTxt.Rows.Add("任何", "任何", "Any", "0", "任", "")
+        dtRelTxt.Rows.Add("任何", "任何", "Any", "0", "任", "任")
 
     End Sub
      
@@ -567,6 +567,7 @@ Public Class clsConsultation
             End If
             Return db.DataTable
         Catch ex As Exception
+            EL.errLog(ex)
             Dim dt As DataTable = New DataTable
             Return dt
         End Try
@@ -671,7 +672,7 @@ Public Class clsConsultation
 
     Public Function voidConsult(pdb As clsDB, psRegID As String, psStaff As String, psReason As String) As Boolean
         Try
-            If Not db.bExNonQuery(clsSQL.frmConsultation_void(psRegID, psStaff, psReason)) Then
+            If Not pdb.bExNonQuery(clsSQL.frmConsultation_void(psRegID, psStaff, psReason)) Then
                 Return False
             End If
             Return True
@@ -756,7 +757,7 @@ Public Class clsConsultation
         Dim presDtl As DataTable = pdvPresDtl.Table
         Dim sWarning As String = ""
         Try
-            For Each dr As DataRow In presDtl.Rows
+            For Each dr As DataRow In presDtl.Select()
                 If dt.Select("herb_id = '" & dr("herb_id") & "'").Length > 0 Then
                     Dim _dr As DataRow = dt.Select("herb_id = '" & dr("herb_id") & "'")(0)
                     dr("presDtl_combo") = _dr("herb_combo")

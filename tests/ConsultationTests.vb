@@ -90,6 +90,10 @@ Public Class ConsultationTests
     <Fact>
     Public Sub VoidMarksTheRegsConsultation()
         Dim consultNo As String = Save("Dr. A", "A", "x")
+        'The void runs on the caller's connection: one that can't reach the server voids nothing.
+        Dim unreachable As New clsDB With {.Connection = New MySqlConnector.MySqlConnection("Server=localhost;Port=1")}
+        Assert.False(c.voidConsult(unreachable, reg, "Dr. V", "wrong patient"))
+        Assert.True(c.bChkEdit(reg, ""))
         Assert.True(c.voidConsult(db, reg, "Dr. V", "wrong patient"))
         Assert.False(c.bChkEdit(reg, ""))
         Dim row As DataRow = c.RefreshConsultInfo(consultNo).DataTable.Rows(0)

@@ -67,8 +67,14 @@ Public Class OfflineTests
                                       "presDtl_exp_unit_cost,currentStk_herb_stk,presDtl_dispense,minstk,safestk,presDtl_unit_tc,presDtl_name_tc",
                                       New Object() {"H1", "", 0, 0, 0, 0, 0, 0, 0, "", 0, 0, "錢", "甘草"},
                                       New Object() {"H2", "", 0, 0, 0, 0, 0, 0, 0, "", 0, 0, "克", "黃芪"},
+                                      New Object() {"H9", "", 0, 0, 0, 0, 0, 0, 0, "", 0, 0, "克", "停用藥"},
                                       New Object() {"H3", "", 0, 0, 0, 0, 0, 0, 0, "", 0, 0, "克", "當歸"})
+        'H9 is not in the item list: it is dropped, the rows after it still refresh, and the warning box is closed.
+        Dim closeBox As New Timer With {.Interval = 500}
+        AddHandler closeBox.Tick, Sub() Application.OpenForms.Cast(Of Form).ToList.ForEach(Sub(f) f.Close())
+        closeBox.Start()
         Dim dv As DataView = New clsConsultation("tc", 0).UpdatePresSetting(items, Nothing, pres.DefaultView)
+        closeBox.Stop()
         Assert.Equal({"10", "20", "7"}, Column(dv.Table, "currentStk_herb_stk"))
         Assert.Equal({"N", "Y", "N"}, Column(dv.Table, "presDtl_combo"))
         Assert.Equal({"P", "G", "P"}, Column(dv.Table, "presDtl_dispense"))
