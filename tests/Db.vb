@@ -1,4 +1,7 @@
 'Test helpers: unique ids and direct SQL for a test's own rows.
+'The classes run one at a time: several write ErrorLog.txt, and two writers at once collide.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Module Db
 
     Function NewId(psPrefix As String) As String
