@@ -17,7 +17,7 @@ Public Class clsConsultation
     Dim cSelectForeColor As Color = Color.LightSalmon
     Private dtRelTxt As New DataTable
     Dim msLang As String = "tc"
-    Dim miGuard As String = 0
+    Dim miGuard As Integer = 0
 
     Public Sub New(ByVal msLang As String, ByVal piGuard As Integer)
 
