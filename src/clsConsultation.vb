@@ -387,12 +387,12 @@ Public Class clsConsultation
                                    pdvConsult As DataView, pdtConsultDt As Date, psCreateBy As String, pdtCreateDt As Date, ByRef dbSave As clsDB,
                                    Optional psRedispenseStaff As String = "", Optional psReDispStaffNo As String = "", Optional psAppliedPresNo As String = "") As Boolean
         Try
-            Dim sSql As MySqlCommand
+            Dim cmd As MySqlCommand
 
             pdvConsult.RowFilter = ""
 
-            sSql = clsSQL.frmConsultation_InsertCentralize(psConsultNo, psPatNo, psRegNo, psStaffNo, psStaffName, psCMPCode, pdvConsult, pdtConsultDt, psCreateBy, pdtCreateDt, encryptKey, psRedispenseStaff, psReDispStaffNo)
-            If dbSave.bExNonQuery(sSql) Then
+            cmd = clsSQL.frmConsultation_InsertCentralize(psConsultNo, psPatNo, psRegNo, psStaffNo, psStaffName, psCMPCode, pdvConsult, pdtConsultDt, psCreateBy, pdtCreateDt, encryptKey, psRedispenseStaff, psReDispStaffNo)
+            If dbSave.bExNonQuery(cmd) Then
                 Return True
             End If
 
@@ -407,11 +407,11 @@ Public Class clsConsultation
                                   pdvConsult As DataView, pdtConsultDt As Date, psCreateBy As String, pdtCreateDt As Date, ByRef dbSave As clsDB,
                                   Optional psRedispenseStaff As String = "", Optional psReDispStaffNo As String = "", Optional psAppliedPresNo As String = "") As Boolean
         Try
-            Dim sSql As MySqlCommand
+            Dim cmd As MySqlCommand
             pdvConsult.RowFilter = ""
 
-            sSql = clsSQL.frmConsultation_InsertDiagnosis(psConsultNo, psPatNo, psRegNo, psStaffNo, psStaffName, psCMPCode, pdvConsult, pdtConsultDt, psCreateBy, pdtCreateDt, encryptKey, psRedispenseStaff, psReDispStaffNo)
-            If dbSave.bExNonQuery(sSql) Then
+            cmd = clsSQL.frmConsultation_InsertDiagnosis(psConsultNo, psPatNo, psRegNo, psStaffNo, psStaffName, psCMPCode, pdvConsult, pdtConsultDt, psCreateBy, pdtCreateDt, encryptKey, psRedispenseStaff, psReDispStaffNo)
+            If dbSave.bExNonQuery(cmd) Then
                 Return True
             End If
 
@@ -427,10 +427,10 @@ Public Class clsConsultation
                                 psStaffName_tc As String, psStaffName_sc As String, psStaffName_en As String,
                                 pdvMassage As DataView, psCreateBy As String, pdtCreateDt As Date, ByRef dbSave As clsDB) As Boolean
         Try
-            Dim sSql As MySqlCommand
+            Dim cmd As MySqlCommand
 
-            sSql = clsSQL.InsertMassage(psConsultNo, psRegNo, psStaffName_tc, psStaffName_sc, psStaffName_en, pdvMassage, psCreateBy, pdtCreateDt)
-            If dbSave.bExNonQuery(sSql) = False Then
+            cmd = clsSQL.InsertMassage(psConsultNo, psRegNo, psStaffName_tc, psStaffName_sc, psStaffName_en, pdvMassage, psCreateBy, pdtCreateDt)
+            If dbSave.bExNonQuery(cmd) = False Then
                 Return False
             End If
 
