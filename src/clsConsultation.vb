@@ -568,8 +568,7 @@ Public Class clsConsultation
             Return db.DataTable
         Catch ex As Exception
             EL.errLog(ex)
-            Dim dt As DataTable = New DataTable
-            Return dt
+            Return New DataTable
         End Try
     End Function
 
