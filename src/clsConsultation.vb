@@ -752,13 +752,12 @@ Public Class clsConsultation
     End Function
 
     Public Function UpdatePresSetting(pdtItemList As DataTable, pdvPresList As DataView, pdvPresDtl As DataView) As DataView
-        Dim dt As DataTable = pdtItemList
         Dim presDtl As DataTable = pdvPresDtl.Table
         Dim sWarning As String = ""
         Try
             For Each dr As DataRow In presDtl.Select()
-                If dt.Select("herb_id = '" & dr("herb_id") & "'").Length > 0 Then
-                    Dim _dr As DataRow = dt.Select("herb_id = '" & dr("herb_id") & "'")(0)
+                If pdtItemList.Select("herb_id = '" & dr("herb_id") & "'").Length > 0 Then
+                    Dim _dr As DataRow = pdtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)
                     dr("presDtl_combo") = _dr("herb_combo")
                     dr("presDtl_ratio") = _dr("herb_ratio")
                     dr("presDtl_weight") = _dr("herb_weight")
@@ -770,8 +769,6 @@ Public Class clsConsultation
                     dr("presDtl_dispense") = _dr("herb_type")
                     dr("minstk") = _dr("herb_min_stk")
                     dr("safestk") = _dr("herb_safe_val")
-
-                    _dr = Nothing
                 Else
                     sWarning += dr("herb_id") & " (" & dr("presDtl_name_" & msLang) & ")" & vbCrLf
                     dr.Delete()
