@@ -757,18 +757,18 @@ Public Class clsConsultation
         Try
             For Each dr As DataRow In presDtl.Select()
                 If pdtItemList.Select("herb_id = '" & dr("herb_id") & "'").Length > 0 Then
-                    Dim _dr As DataRow = pdtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)
-                    dr("presDtl_combo") = _dr("herb_combo")
-                    dr("presDtl_ratio") = _dr("herb_ratio")
-                    dr("presDtl_weight") = _dr("herb_weight")
-                    dr("presDtl_disp_cost") = _dr("herb_disp_cost")
-                    dr("presDtl_exp_day_cost") = _dr("herb_exp_day_cost").ToString
-                    dr("presDtl_exp_max_unit") = _dr("herb_exp_max_unit").ToString
-                    dr("presDtl_exp_unit_cost") = _dr("herb_exp_unit_cost").ToString
-                    dr("currentStk_herb_stk") = dConvCurrStk(_dr("herb_id"), dr("presDtl_unit_" & msLang), _dr("currentStk_herb_stk"), pdtItemList)
-                    dr("presDtl_dispense") = _dr("herb_type")
-                    dr("minstk") = _dr("herb_min_stk")
-                    dr("safestk") = _dr("herb_safe_val")
+                    Dim drItem As DataRow = pdtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)
+                    dr("presDtl_combo") = drItem("herb_combo")
+                    dr("presDtl_ratio") = drItem("herb_ratio")
+                    dr("presDtl_weight") = drItem("herb_weight")
+                    dr("presDtl_disp_cost") = drItem("herb_disp_cost")
+                    dr("presDtl_exp_day_cost") = drItem("herb_exp_day_cost").ToString
+                    dr("presDtl_exp_max_unit") = drItem("herb_exp_max_unit").ToString
+                    dr("presDtl_exp_unit_cost") = drItem("herb_exp_unit_cost").ToString
+                    dr("currentStk_herb_stk") = dConvCurrStk(drItem("herb_id"), dr("presDtl_unit_" & msLang), drItem("currentStk_herb_stk"), pdtItemList)
+                    dr("presDtl_dispense") = drItem("herb_type")
+                    dr("minstk") = drItem("herb_min_stk")
+                    dr("safestk") = drItem("herb_safe_val")
                 Else
                     sWarning += dr("herb_id") & " (" & dr("presDtl_name_" & msLang) & ")" & vbCrLf
                     dr.Delete()
